@@ -69,8 +69,7 @@ Public Class Circulation
             ' becomes 0.
             If departdifference.ToString = visibleline Then departdifference = 0
         Else
-            ' Not a file, so the argument is parsed as one "$"-separated record. The following run
-            ' is not restored on this path.
+            ' Not a file, so the argument is parsed as one "$"-separated record.
             Dim temp() As String = savefile.Split(New Char() {"$"c})
             enterprise = ent
 
@@ -85,8 +84,8 @@ Public Class Circulation
             Catch : End Try
             modified = False
 
-            nextL = Nothing
-            nextC = Nothing
+            nextL = temp(5).Trim
+            nextC = temp(6).Trim
             nextCirc = Nothing
 
             Try : visibleline = temp(8)

@@ -9,8 +9,8 @@ Public Class Holiday
     End Sub
 
     Public Sub New(ByVal savefile As String, ByVal ent As Enterprise)
-        startdate = New DateTime(CLng(savefile.Split("-")(0)))
-        enddate = New DateTime(CLng(savefile.Split("-")(1)))
+        startdate = New DateTime(CLng(savefile.Split(";")(0)))
+        enddate = New DateTime(CLng(savefile.Split(";")(1)))
         Me.ent = ent
     End Sub
 
