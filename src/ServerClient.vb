@@ -143,17 +143,22 @@ Public Class ServerClient
                         ElseIf datapiece.StartsWith("/dest") Then
                             destination = New Destination(datapiece.Replace("/dest ", ""), ent)
                         ElseIf datapiece.StartsWith("/circ") Then
-                            line = New Circulation(datapiece.Replace("/circ ", ""), destination, stations)
+                            line = New Circulation(datapiece.Replace("/circ ", "").Replace("$", vbCr), destination, stations)
                         ElseIf datapiece.StartsWith("/pos") Then
                             position = CInt(datapiece.Replace("/pos ", ""))
                         ElseIf datapiece.StartsWith("/delay") Then
                             delay = datapiece.Replace("/delay ", "")
+                            ' /delay is the last item of the server's handshake.
+                            Exit While
                         ElseIf datapiece.StartsWith("/time") Then
                             ' The value is a tick count for the Date(Long) constructor, in
                             ' 100-nanosecond units since 1 January of year 1.
                             datum = New Date(CLng(datapiece.Replace("/time ", "")))
                         End If
                     End While
+                    RaiseEvent ConnectionEstablished()
+                    t.Start()
+                    Exit Sub
                 Else
                     ' Returns without raising ConnectionLost or Failure.
                     MsgBox("Client kann nicht initialisiert werden - Versionmismatch")
@@ -228,7 +233,7 @@ Public Class ServerClient
                 RaiseEvent DelayChanged(klasse)
             Case "dest"
                 ' Unlike the /dest branch in initClient, the Enterprise is not passed here.
-                destination = New Destination(klasse)
+                destination = New Destination(klasse.Replace("$", vbCr))
                 RaiseEvent DestinationChanged(destination)
             Case "pos"
                 position = CInt(klasse)
@@ -236,7 +241,7 @@ Public Class ServerClient
             Case "circ"
                 ' Built from the current destination and stations, so /dest and /stat must come
                 ' before /circ.
-                line = New Circulation(klasse, destination, stations)
+                line = New Circulation(klasse.Replace("$", vbCr), destination, stations)
                 RaiseEvent LineCircLoad(line)
             Case "entchg"
                 ' The lines after /entchg are read directly from the stream, up to "/end". Each is
