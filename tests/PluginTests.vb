@@ -1,0 +1,89 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Threading
+
+Public Class PluginTests
+    ' The server listens on its fixed port 21352 and has no way to stop, so one serves the whole run.
+    Private Shared ReadOnly ent As New Enterprise(EnterpriseTests.Data("company.ent"))
+    Private Shared ReadOnly server As New Server(ent, ent.getCircByLineAndCirc("5", "01"), 1)
+
+    Friend Shared Sub WaitFor(condition As Func(Of Boolean))
+        Dim deadline As Date = Now.AddSeconds(10)
+        Do Until condition() OrElse Now > deadline
+            Thread.Sleep(20)
+        Loop
+        Assert.True(condition())
+    End Sub
+
+    <Fact>
+    Public Sub ClientLoadsAndFollowsTheServer()
+        server.delay = "+2"
+        Dim client As New ServerClient("Test", "127.0.0.1")
+        Assert.Equal("5/01", client.getLine().line & "/" & client.getLine().circulation)
+        Assert.Equal("Markt", client.getStop().station.station)
+        Assert.Equal("Kirche", client.getStop(2).station.station)
+        Assert.Equal("Neudorf Kirche", client.getDestination().destination_intern)
+        Assert.Equal(1, client.getPosition())
+        Assert.Equal("+2", client.getDelay())
+
+        Dim commands As String = ""
+        AddHandler server.nextStation, Sub() commands &= "next "
+        AddHandler server.lastStation, Sub() commands &= "last "
+        AddHandler server.ibis, Sub() commands &= "ibis"
+        client.weiterschalten()
+        client.zurückschalten()
+        client.IBIS()
+        WaitFor(Function() commands = "next last ibis")
+
+        Dim pos As Integer = -1, circ As Circulation = Nothing, dest As Destination = Nothing
+        Dim delay As String = Nothing, time As Date, entName As String = Nothing
+        AddHandler client.positionChanged, Sub(p) pos = p
+        AddHandler client.LineCircLoad, Sub(c) circ = c
+        AddHandler client.DestinationChanged, Sub(d) dest = d
+        AddHandler client.DelayChanged, Sub(d) delay = d
+        AddHandler client.TimeRefreshed, Sub(t) time = t
+        AddHandler client.EnterpriseLoad, Sub(n) entName = n
+        server.actposition = 2
+        WaitFor(Function() pos = 2)
+        server.actLineCirc = ent.getCircByLineAndCirc("5", "02")
+        WaitFor(Function() circ IsNot Nothing)
+        Assert.Equal("02", circ.circulation)
+        Assert.Equal("Bahnhof", circ.way(2).station.station)
+        Assert.Equal("Bahnhof", dest.destination_intern)
+        server.delay = "-1"
+        WaitFor(Function() delay = "-1")
+        server.timeDiff = TimeSpan.FromHours(2)
+        WaitFor(Function() time > Now.AddHours(1.9))
+        server.actEnterprise = ent
+        WaitFor(Function() entName = ent.longname)
+        client.closeServer()
+    End Sub
+
+    <Fact>
+    Public Sub ServerAnswersCommands()
+        Dim loaded As String = Nothing, time As Date
+        AddHandler server.loadLine, Sub(l, c) loaded = l & "/" & c
+        AddHandler server.setTime, Sub(t) time = t
+        Using tcp As New TcpClient("127.0.0.1", 21352)
+            Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
+            Do Until r.ReadLine() = "/version" : Loop
+            w.WriteLine("/version " & Funktionen.getInternalVersion())
+            Do Until r.ReadLine().StartsWith("/delay") : Loop
+            w.WriteLine("/line 7 01")
+            w.WriteLine("/time " & New Date(2024, 2, 1, 1, 0, 0).Ticks)
+            w.WriteLine("/line")
+            Assert.Equal("/line " & server.actLineCirc.ToString.Replace(vbCrLf, "$"), r.ReadLine())
+            w.WriteLine("/dest")
+            Assert.Equal("/dest " & server.actLineCirc.destination.ToString.Replace(vbCrLf, "$"), r.ReadLine())
+            w.WriteLine("/help")
+            Assert.Equal("/fail Command not recognized /help", r.ReadLine())
+            WaitFor(Function() loaded = "7/01" AndAlso time = New Date(2024, 2, 1, 1, 0, 0))
+        End Using
+        Using tcp As New TcpClient("127.0.0.1", 21352)
+            Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
+            Do Until r.ReadLine() = "/version" : Loop
+            w.WriteLine("/hallo")
+            Assert.Equal("/error Protocolmismatch. Terminating Connection", r.ReadLine())
+        End Using
+    End Sub
+End Class
