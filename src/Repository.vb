@@ -64,14 +64,16 @@ Public Class Repository
         Get
             Dim t As New List(Of String)
             ' Names come from the .ent files on disk, not from v_enterprises. For example, with
-            ' v_localpath C:\r\info.fphrepo, the file C:\r\ABC.ent gives ABC.
-            For Each i As String In My.Computer.FileSystem.GetFiles(v_localpath.Replace("info.fphrepo", ""), FileIO.SearchOption.SearchAllSubDirectories, "*.ent")
-                t.Add(i.Replace(v_localpath.Replace("info.fphrepo", ""), "").Replace(".ent", "").Replace((v_localpath + "\"), ""))
+            ' v_localpath C:\r\info.fphrepo, the file C:\r\ABC.ent gives ABC. The folder is taken in
+            ' the full form that GetFiles returns its paths in.
+            Dim folder As String = IO.Path.GetFullPath(v_localpath.Replace("info.fphrepo", "") + "\")
+            For Each i As String In My.Computer.FileSystem.GetFiles(folder, FileIO.SearchOption.SearchAllSubDirectories, "*.ent")
+                t.Add(i.Replace(folder, "").Replace(".ent", ""))
             Next
             ' Each subfolder of the repository is listed with the suffix (Deprecated). For
             ' example, C:\r\old gives old(Deprecated).
-            For Each i In My.Computer.FileSystem.GetDirectories(v_localpath.Replace("info.fphrepo", ""))
-                t.Add(i.Replace(v_localpath.Replace("info.fphrepo", ""), "") + "(Deprecated)")
+            For Each i In My.Computer.FileSystem.GetDirectories(folder)
+                t.Add(i.Replace(folder, "") + "(Deprecated)")
             Next
             Return t
         End Get
@@ -199,6 +201,7 @@ Public Class Repository
             If My.Computer.FileSystem.DirectoryExists(IO.Path.GetTempPath + "\ELROREX Drucker") Then
                 My.Computer.FileSystem.DeleteDirectory(IO.Path.GetTempPath + "\ELROREX Drucker", FileIO.DeleteDirectoryOption.DeleteAllContents)
             End If
+            My.Computer.FileSystem.CreateDirectory(IO.Path.GetTempPath + "\ELROREX Drucker")
             My.Computer.Network.DownloadFile(v_url + "/info.fphrepo", IO.Path.GetTempPath + "\ELROREX Drucker\info.fphrepo")
             Dim atemp As String() = My.Computer.FileSystem.ReadAllText(IO.Path.GetTempPath + "\ELROREX Drucker\info.fphrepo").Split(vbNewLine)
             ' Equal change ticks mean the repository is up to date. Any error also returns True,
