@@ -38,6 +38,7 @@ Public Class Enterprise
         paymentSteps = New List(Of PaymentStep)
         ticketName = New List(Of String)
         ticketCosts = New List(Of TicketCost)
+        v_holidays = New List(Of Holiday)
         RaiseEvent changed()
     End Sub
 
