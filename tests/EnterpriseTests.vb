@@ -1,6 +1,9 @@
 Imports System.IO
 Imports Ionic.Zip
 
+' Repository and Enterprise.decrypt share one temporary folder, and the plug-in server one port.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class EnterpriseTests
     Friend Shared Function Data(name As String) As String
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", name)
