@@ -6,7 +6,7 @@ Imports Ionic.Zip
 
 Public Class EnterpriseTests
     Friend Shared Function Data(name As String) As String
-        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", name)
+        Return Path.Combine(Path.GetDirectoryName(GetType(EnterpriseTests).Assembly.Location), "data", name)
     End Function
 
     <Fact>

@@ -5,15 +5,7 @@ Imports System.Threading
 Public Class PluginTests
     ' The server listens on its fixed port 21352 and has no way to stop, so one serves the whole run.
     Private Shared ReadOnly ent As New Enterprise(EnterpriseTests.Data("company.ent"))
-    Private Shared ReadOnly server As New Server(ent, ent.getCircByLineAndCirc("5", "01"), 1)
-
-    Friend Shared Sub WaitFor(condition As Func(Of Boolean))
-        Dim deadline As Date = Now.AddSeconds(10)
-        Do Until condition() OrElse Now > deadline
-            Thread.Sleep(20)
-        Loop
-        Assert.True(condition())
-    End Sub
+    Private Shared ReadOnly server As Server = Helpers.Background(New Server(ent, ent.getCircByLineAndCirc("5", "01"), 1), "rt")
 
     <Fact>
     Public Sub ClientLoadsAndFollowsTheServer()
@@ -33,7 +25,7 @@ Public Class PluginTests
         client.weiterschalten()
         client.zurückschalten()
         client.IBIS()
-        WaitFor(Function() commands = "next last ibis")
+        Helpers.WaitFor(Function() commands = "next last ibis")
 
         Dim pos As Integer = -1, circ As Circulation = Nothing, dest As Destination = Nothing
         Dim delay As String = Nothing, time As Date, entName As String = Nothing
@@ -44,18 +36,18 @@ Public Class PluginTests
         AddHandler client.TimeRefreshed, Sub(t) time = t
         AddHandler client.EnterpriseLoad, Sub(n) entName = n
         server.actposition = 2
-        WaitFor(Function() pos = 2)
+        Helpers.WaitFor(Function() pos = 2)
         server.actLineCirc = ent.getCircByLineAndCirc("5", "02")
-        WaitFor(Function() circ IsNot Nothing)
+        Helpers.WaitFor(Function() circ IsNot Nothing)
         Assert.Equal("02", circ.circulation)
         Assert.Equal("Bahnhof", circ.way(2).station.station)
         Assert.Equal("Bahnhof", dest.destination_intern)
         server.delay = "-1"
-        WaitFor(Function() delay = "-1")
+        Helpers.WaitFor(Function() delay = "-1")
         server.timeDiff = TimeSpan.FromHours(2)
-        WaitFor(Function() time > Now.AddHours(1.9))
+        Helpers.WaitFor(Function() time > Now.AddHours(1.9))
         server.actEnterprise = ent
-        WaitFor(Function() entName = ent.longname)
+        Helpers.WaitFor(Function() entName = ent.longname)
         client.closeServer()
     End Sub
 
@@ -77,7 +69,7 @@ Public Class PluginTests
             Assert.Equal("/dest " & server.actLineCirc.destination.ToString.Replace(vbCrLf, "$"), r.ReadLine())
             w.WriteLine("/help")
             Assert.Equal("/fail Command not recognized /help", r.ReadLine())
-            WaitFor(Function() loaded = "7/01" AndAlso time = New Date(2024, 2, 1, 1, 0, 0))
+            Helpers.WaitFor(Function() loaded = "7/01" AndAlso time = New Date(2024, 2, 1, 1, 0, 0))
         End Using
         Using tcp As New TcpClient("127.0.0.1", 21352)
             Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
