@@ -33,7 +33,7 @@ Public Class DutyShip
         For Each tem As String In temp(2).Trim.Split(New Char() {"~"c})
             Dim lst() As String = tem.Trim.Split(New Char() {";"c})
             If lst.Length = 3 Then
-                pieces.Add(New Duty(ent.getCircByLineAndCirc(lst(0), lst(1)), Date.Today.Add(TimeSpan.Parse(lst(2), Globalization.CultureInfo.InvariantCulture)), Me))
+                pieces.Add(New Duty(ent.getCircByLineAndCirc(lst(0), lst(1)), Date.Today.Add(TimeSpan.Parse(lst(2), Globalization.CultureInfo.InvariantCulture)), Nothing))
             End If
         Next
         dutys = pieces
