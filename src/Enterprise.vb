@@ -354,6 +354,7 @@ Public Class Enterprise
                 ' If the dialog returns no stop, Add throws on Nothing and the catch skips this
                 ' stop.
                 h = g.ret
+                g.Dispose()
             End If
             Try
                 h.omsiid.Add(x.Key)
