@@ -56,18 +56,19 @@ Public Class Circulation
             ' Fields 7 and 8 may be missing. In that case the value is kept silently.
             Try : departdifference = CInt(temp(7))
             Catch : End Try
-            modified = False
 
             ' The next run is kept only as line and run text here. lookForNextCirc resolves it
             ' once all runs are loaded.
             nextL = temp(5).Trim
             nextC = temp(6).Trim
-            Try : visibleline = temp(8)
+            Try : visibleline = temp(8).Trim
             Catch : End Try
 
             ' A depart difference whose text equals the visible line is treated as unset and
             ' becomes 0.
             If departdifference.ToString = visibleline Then departdifference = 0
+            ' The setters above mark the run as modified; a run read from a file starts unmodified.
+            modified = False
         Else
             ' Not a file, so the argument is parsed as one "$"-separated record.
             Dim temp() As String = savefile.Split(New Char() {"$"c})
@@ -82,7 +83,6 @@ Public Class Circulation
 
             Try : departdifference = CInt(temp(7))
             Catch : End Try
-            modified = False
 
             nextL = temp(5).Trim
             nextC = temp(6).Trim
@@ -106,6 +106,7 @@ Public Class Circulation
             End Try
 
             If departdifference.ToString = visibleline Then departdifference = 0
+            modified = False
         End If
 
     End Sub
@@ -115,7 +116,7 @@ Public Class Circulation
     ''' the target.
     ''' </summary>
     Public Sub lookForNextCirc()
-        nextCirc = enterprise.getCircByLineAndCirc(nextL, nextC)
+        v_nextCirc = enterprise.getCircByLineAndCirc(nextL, nextC)
     End Sub
 
     ''' <summary>

@@ -5,7 +5,8 @@
     Private ent As Enterprise
     ''' <summary>
     ''' Format "name;step;cost", as written by ToString. CStr and CDbl both use the current culture,
-    ''' so a line reads back correctly only under the same culture. The setters leave modified True.
+    ''' so a line reads back correctly only under the same culture. The setters mark the cost as
+    ''' modified, so a cost read from a line is reset to unmodified at the end.
     ''' </summary>
     Sub New(infoline As String, enterprise As Enterprise)
         Me.ent = enterprise
@@ -13,6 +14,7 @@
         ticketname = p(0)
         paymentstep = CInt(p(1))
         cost = CDbl(p(2))
+        modified = False
     End Sub
     Sub New(ticketname As String, pmstep As Integer, enterprise As Enterprise)
         Me.ent = enterprise

@@ -33,14 +33,14 @@ Public Class CompanyTests
         Assert.Equal("Neudorf Kirche", ent.getDestinationByID(200).destination_intern)
         Assert.Null(ent.getDestinationByID(300))
 
-        Dim file As String = Path.GetTempFileName()
-        IO.File.WriteAllText(file, String.Join(vbCrLf, {"ELROREX Drucker Unternehmen", "1411011", "KVG", "Firma", "0",
-            "{stations}", "Musterstadt$Markt$Markt_A$0$1$$", "Neudorf$Kirche$Kirche_N$0$2$$", "{end stations}",
-            "{pms}", "1;1;1", "1;2;2", "2;1;2", "2;2;1", "{end pms}"}))
-        Dim plain As New Enterprise(file)
-        Assert.False(plain.hasAnythingChanged())
-        plain.stations(1).station = "Dorfkirche"
-        Assert.True(plain.hasAnythingChanged())
+        ' Runs, next runs, rosters, fare steps and costs read from the file start unmodified.
+        Assert.False(ent.hasAnythingChanged())
+        Assert.Same(ent.getCircByLineAndCirc("5", "02"), ent.getCircByLineAndCirc("5", "01").nextCirc)
+        ent.getCircByLineAndCirc("7", "01").visibleline = "7"
+        Assert.True(ent.hasAnythingChanged())
+        Dim fresh As New Enterprise(EnterpriseTests.Data("company.ent"))
+        fresh.getTicketCostByTicketNameAndPaymentStep("Tageskarte", 2).cost = 10
+        Assert.True(fresh.hasAnythingChanged())
     End Sub
 
     <Fact>
