@@ -47,9 +47,14 @@ Public Class OMSI_Client
         While client.Connected
             ' Each message is one line holding a slash command and a value, and unknown commands
             ' are ignored. A parse failure raises activeChanged(False), and the loop keeps reading
-            ' while connected.
+            ' while connected. The end of the stream, once the simulator closes the link, raises
+            ' activeChanged(False) once and ends the loop.
             Try
                 Dim newitem As String = streamr.ReadLine()
+                If newitem Is Nothing Then
+                    RaiseEvent activeChanged(False)
+                    Exit While
+                End If
                 If newitem.StartsWith("/active") Then
                     If newitem = "/active 1" Then
                         RaiseEvent activeChanged(True)

@@ -260,9 +260,16 @@ Public Class ServerClient
 
     Private Sub Listen()
         ' Exceptions are reported and the loop continues, so one bad line does not stop listening.
+        ' The end of the stream, once the server closes the connection, raises ConnectionLost once
+        ' and ends the loop.
         While client.Connected
             Try
-                ReciveItem(streamr.ReadLine)
+                Dim item As String = streamr.ReadLine
+                If item Is Nothing Then
+                    RaiseEvent ConnectionLost()
+                    Exit While
+                End If
+                ReciveItem(item)
             Catch ex As Exception
                 RaiseEvent Failure(ex.Message)
             End Try

@@ -2,14 +2,18 @@ Imports System.Threading
 
 Friend Module Helpers
     ''' <summary>
-    ''' The server's accept thread and the simulator link's listen thread are foreground threads
-    ''' that never end. Mono crashes now and then when the runner aborts threads as it unloads the
-    ''' tests' application domain, so the tests run without one (-noappdomain) and these threads are
-    ''' made background threads, so that the run still ends by itself.
+    ''' The server's accept thread never ends, and a link's listen thread ends only once its peer
+    ''' closes. Mono crashes now and then when the runner aborts threads as it unloads the tests'
+    ''' application domain, so the tests run without one (-noappdomain) and these threads are made
+    ''' background threads, so that the run still ends by itself.
     ''' </summary>
     Friend Function Background(Of T)(owner As T, field As String) As T
-        CType(GetType(T).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(owner), Thread).IsBackground = True
+        ThreadOf(owner, field).IsBackground = True
         Return owner
+    End Function
+
+    Friend Function ThreadOf(Of T)(owner As T, field As String) As Thread
+        Return CType(GetType(T).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(owner), Thread)
     End Function
 
     Friend Sub WaitFor(condition As Func(Of Boolean))

@@ -3,9 +3,6 @@ Imports System.Net
 Imports System.Net.Sockets
 
 Public Class LinkTests
-    ' Once its peer closes, the link's listen thread spins on the end of the stream, so the test's
-    ' end of the link stays open for the rest of the run.
-    Private Shared ReadOnly peers As New List(Of TcpClient)
     <Fact>
     Public Sub SimulatorLinkRaisesEvents()
         Dim plugin As New TcpListener(IPAddress.Loopback, 0)
@@ -17,7 +14,6 @@ Public Class LinkTests
         AddHandler omsi.scheduleChanged, Sub(s) events.Enqueue("schedule " & s)
         AddHandler omsi.timeChanged, Sub(t) events.Enqueue(t.ToString("yyyy-MM-dd HH:mm:ss"))
         Dim peer As TcpClient = plugin.AcceptTcpClient()
-        peers.Add(peer)
         Dim r As New StreamReader(peer.GetStream()), w As New StreamWriter(peer.GetStream()) With {.AutoFlush = True}
         Assert.Equal("unknown", r.ReadLine())
         For Each line As String In {"/active 1", "/pause 1", "/year 2024", "/doy 32", "/time 36000", "/schedule_active 1", "/pause 0", "/active 0"}
@@ -25,6 +21,12 @@ Public Class LinkTests
         Next
         Helpers.WaitFor(Function() events.Count = 8)
         Assert.Equal({"active True", "pause True", "2023-12-31 00:00:00", "2024-02-01 00:00:00", "2024-02-01 01:00:00", "schedule True", "pause False", "active False"}, events)
+
+        ' The simulator closes: one activeChanged(False), then the listen thread ends.
+        peer.Close()
+        Helpers.WaitFor(Function() Not Helpers.ThreadOf(omsi, "t").IsAlive)
+        Assert.Equal(9, events.Count)
+        Assert.Equal("active False", events.Last())
     End Sub
 
     Private Shared Function UpdateHost() As String

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Threading
+Imports System.Threading.Tasks
 
 Public Class PluginTests
     ' The server listens on its fixed port 21352 and has no way to stop, so one serves the whole run.
@@ -49,6 +50,44 @@ Public Class PluginTests
         server.actEnterprise = ent
         Helpers.WaitFor(Function() entName = ent.longname)
         client.closeServer()
+    End Sub
+
+    <Fact>
+    Public Sub ClientReportsLostServerOnce()
+        ' Plays the server's end: the handshake as Server sends it, then one line from the client,
+        ' then the connection closes.
+        Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim serverEnd As Task = Task.Run(
+            Sub()
+                Using tcp As TcpClient = listener.AcceptTcpClient()
+                    Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
+                    w.WriteLine("/inithandshake")
+                    w.WriteLine("/version")
+                    r.ReadLine()
+                    w.WriteLine("/ok Version is okay. Beginning sending actual content")
+                    For Each x As Station In ent.stations
+                        w.WriteLine("/stat " & x.ToString.Replace(vbCrLf, "$"))
+                    Next
+                    Dim run As Circulation = ent.getCircByLineAndCirc("5", "01")
+                    w.WriteLine("/dest " & run.destination.ToString.Replace(vbCrLf, "$"))
+                    w.WriteLine("/circ " & run.ToString.Replace(vbCrLf, "$"))
+                    w.WriteLine("/time " & Now.Ticks)
+                    w.WriteLine("/pos 0")
+                    w.WriteLine("/delay 0")
+                    r.ReadLine()
+                End Using
+            End Sub)
+        Dim client As ServerClient = Helpers.Background(New ServerClient("Test", "127.0.0.1", CType(listener.LocalEndpoint, Net.IPEndPoint).Port), "t")
+        Dim lost As Integer = 0, failures As Integer = 0
+        AddHandler client.ConnectionLost, Sub() Interlocked.Increment(lost)
+        AddHandler client.Failure, Sub(m) Interlocked.Increment(failures)
+        Assert.Equal("01", client.getLine().circulation)
+        client.IBIS()
+        serverEnd.Wait()
+        Helpers.WaitFor(Function() Not Helpers.ThreadOf(client, "t").IsAlive)
+        Assert.Equal({1, 0}, {lost, failures})
+        listener.Stop()
     End Sub
 
     <Fact>
