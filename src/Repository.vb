@@ -158,8 +158,8 @@ Public Class Repository
             End Try
         Loop
         My.Computer.FileSystem.CopyFile(IO.Path.GetTempPath + "\ELROREX Drucker\info.fphrepo", datapath + "\" + v_name + "\info.fphrepo")
-        ' From here on, localpath is the repository folder rather than the info file.
-        v_localpath = datapath + "\" + v_name
+        ' From here on, localpath is the downloaded info file, as for a repository opened locally.
+        v_localpath = datapath + "\" + v_name + "\info.fphrepo"
     End Sub
 
     ''' <summary>
@@ -183,13 +183,17 @@ Public Class Repository
     End Sub
     Public Sub rem_enterprise(shortname As String)
         For Each i As String In Me.v_enterprises
-            If i = shortname Then
+            If i.Trim = shortname.Trim Then
                 v_enterprises.Remove(i)
                 ' Exit For is required because removing during For Each would throw on the next
                 ' iteration. Only the first match is removed.
                 Exit For
             End If
         Next
+        ' The counterpart of add_enterprise: the company's file leaves the repository's folder.
+        If enterpriseShortNames.Contains(shortname.Trim) Then
+            My.Computer.FileSystem.DeleteFile(Me.v_localpath.Replace(IO.Path.GetFileName(Me.v_localpath), "") + "\" + shortname.Trim + ".ent")
+        End If
     End Sub
 
     Public Function load_enterprise(ent As String) As Enterprise
@@ -225,7 +229,7 @@ Public Class Repository
             'nothing
         Else
             For Each i In v_enterprises
-                My.Computer.FileSystem.CopyFile(v_localpath + "\" + i + ".ent", path + "\" + i + ".ent")
+                My.Computer.FileSystem.CopyFile(v_localpath.Replace(IO.Path.GetFileName(v_localpath), "") + "\" + i.Trim + ".ent", path.Replace(IO.Path.GetFileName(path), "") + "\" + i.Trim + ".ent")
             Next
         End If
         v_localpath = path

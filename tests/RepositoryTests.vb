@@ -32,6 +32,21 @@ Public Class RepositoryTests
         Dim ent As Enterprise = opened.load_enterprise("KVG")
         Assert.Equal("Kreisverkehrsgesellschaft Musterstadt", ent.longname)
         Assert.Contains("999", ent.getLines())
+
+        ' Saved to another folder, its companies go along and open from there.
+        Dim other As String = NewFolder()
+        opened.save(other & "/info.fphrepo")
+        Dim moved As New Repository(other)
+        Assert.Equal({"KVG"}, moved.enterpriseShortNames)
+        Assert.Equal("Kreisverkehrsgesellschaft Musterstadt", moved.load_enterprise("KVG").longname)
+
+        ' A name the repository does not hold changes nothing; a removed company's file is gone.
+        moved.rem_enterprise("ABC")
+        Assert.Equal({"KVG"}, moved.enterpriseShortNames)
+        moved.rem_enterprise("KVG")
+        moved.save(moved.localpath)
+        Assert.Empty(New Repository(other).enterpriseShortNames)
+        Assert.False(File.Exists(Path.Combine(other, "KVG.ent")))
     End Sub
 
     <Fact>
@@ -42,8 +57,9 @@ Public Class RepositoryTests
         Dim served As Repository = CreateRepository(folder, url)
         Using New WebServer(Path.GetDirectoryName(folder), "http://127.0.0.1:" & port & "/")
             Dim remote As New Repository(url)
-            Assert.Equal(Path.GetFullPath(Funktionen.datapath & "\Testrepo"), Path.GetFullPath(remote.localpath))
+            Assert.Equal(Path.GetFullPath(Funktionen.datapath & "\Testrepo\info.fphrepo"), Path.GetFullPath(remote.localpath))
             Assert.Equal({"KVG"}, remote.enterpriseShortNames)
+            Assert.Contains("999", remote.load_enterprise("KVG").getLines())
             Assert.True(remote.newest())
 
             Dim neu As New Enterprise() With {.shortname = "NEU", .longname = "Neue Firma"}
@@ -51,7 +67,7 @@ Public Class RepositoryTests
             served.save(folder & "/info.fphrepo")
             Assert.False(remote.newest())
             Assert.Equal({"KVG", "NEU"}, remote.enterpriseShortNames.OrderBy(Function(n) n))
-            Assert.Equal("Neue Firma", New Enterprise(remote.localpath & "\NEU.ent").longname)
+            Assert.Equal("Neue Firma", remote.load_enterprise("NEU").longname)
         End Using
         Directory.Delete(Path.GetFullPath(Funktionen.datapath & "\Testrepo"), True)
     End Sub
