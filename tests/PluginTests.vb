@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Threading
-Imports System.Threading.Tasks
 
 Public Class PluginTests
     ' The server listens on its fixed port 21352 and has no way to stop, so one serves the whole run.
@@ -58,7 +57,7 @@ Public Class PluginTests
         ' then the connection closes.
         Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
-        Dim serverEnd As Task = Task.Run(
+        Dim serverEnd As Tasks.Task = Tasks.Task.Run(
             Sub()
                 Using tcp As TcpClient = listener.AcceptTcpClient()
                     Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
