@@ -35,7 +35,7 @@ Public Class Circulation
     ''' <summary>
     ''' The argument is either an existing save file or a single record separated by "$". Field
     ''' order: 0 line, 1 run, 2 stops, 3 service drive as 0/1, 4 destination code, 5 and 6 next line
-    ''' and run, 7 depart difference, 8 visible line. On the "$" path, field 9 holds the ttp names.
+    ''' and run, 7 depart difference, 8 visible line, 9 the ttp names.
     ''' </summary>
     Public Sub New(ByVal savefile As String, ByVal ent As Enterprise)
 
@@ -62,6 +62,12 @@ Public Class Circulation
             nextL = temp(5).Trim
             nextC = temp(6).Trim
             Try : visibleline = temp(8).Trim
+            Catch : End Try
+            ' Field 9 may be missing too. Blank ttp names are skipped.
+            Try
+                For Each ttpn As String In temp(9).Split(New Char() {";"c})
+                    If ttpn.Trim <> "" Then ttpName.Add(ttpn.Trim)
+                Next
             Catch : End Try
 
             ' A depart difference whose text equals the visible line is treated as unset and
@@ -234,7 +240,6 @@ Public Class Circulation
 
         Try : departdifference = CInt(temp(7).Trim)
         Catch : End Try
-        modified = False
 
         nextL = Nothing
         nextC = Nothing
@@ -244,6 +249,8 @@ Public Class Circulation
         Catch : End Try
 
         If departdifference.ToString = visibleline Then departdifference = 0
+        ' The setters above mark the run as modified; a run read from text starts unmodified.
+        modified = False
     End Sub
 
     Public Sub save(ByVal file As String)

@@ -32,9 +32,10 @@ Public Class Station
         ' setter fails and is ignored.
         paymentarea = CInt(items(4))
         Try
-            For Each i As String In items(5).Split(";"c)
+            For Each i As String In items(5).Trim.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 ' omsiid is created at declaration, so Add works here. Items 5 and 6 are optional;
-                ' a failure leaves the ids read so far and an empty ibis.
+                ' a failure leaves the ids read so far and an empty ibis. An empty id field gives
+                ' no ids.
                 omsiid.Add(CInt(i))
             Next
             v_ibis = items(6).Trim

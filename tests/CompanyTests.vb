@@ -69,6 +69,7 @@ Public Class CompanyTests
         Dim run As Circulation = copy.getCircByLineAndCirc("5", "01")
         Assert.Equal({"Bahnhof", "Markt", "Kirche"}, run.way.Select(Function(ls) ls.station.station))
         Assert.Equal("Neudorf", run.destination.destination_twoline_top)
+        Assert.Equal({"5-01"}, run.ttpName)
 
         run.refreshWithNewStartTime(New Date(2026, 12, 14, 8, 0, 0))
         Assert.Equal({"08:00", "08:05", "08:12"}, run.way.Select(Function(ls) ls.departure.ToString("HH:mm")))

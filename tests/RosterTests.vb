@@ -5,8 +5,12 @@ Public Class RosterTests
     Public Sub SaveAndReopenKeepsRostersHolidaysAndNextRuns()
         Dim ent As New Enterprise(EnterpriseTests.Data("company.ent"))
         Dim first As String = Path.GetTempFileName(), second As String = Path.GetTempFileName()
+        ent.getStationByInternalName("Markt_A").omsiid.Clear()
         ent.save(first)
         Dim copy As New Enterprise(first)
+
+        ' A stop without ids keeps its IBIS code.
+        Assert.Equal("MKT", copy.getStationByInternalName("Markt_A").ibis)
 
         Assert.Same(copy.getCircByLineAndCirc("5", "02"), copy.getCircByLineAndCirc("5", "01").nextCirc)
         Assert.Null(copy.getCircByLineAndCirc("5", "02").nextCirc)
