@@ -641,6 +641,10 @@ Public Class Enterprise
         ' The trailing separator stops a sibling folder whose name merely starts with tempent from
         ' passing the prefix test.
         If Not baseFull.EndsWith(Path.DirectorySeparatorChar.ToString()) Then baseFull &= Path.DirectorySeparatorChar
+        ' Files left by an earlier load that failed must not become part of this company.
+        If My.Computer.FileSystem.DirectoryExists(temp) Then
+            My.Computer.FileSystem.DeleteDirectory(temp, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
+        End If
         Using zip As ZipFile = ZipFile.Read(ent)
             Dim e As ZipEntry
             For Each e In zip
@@ -654,7 +658,8 @@ Public Class Enterprise
             Next e
         End Using
         x = New Enterprise(Path.GetTempPath() & "\ELROREX Drucker\tempent", False)
-        ' If the constructor throws, this line is not reached and the extracted files remain.
+        ' If the constructor throws, this line is not reached and the extracted files remain until
+        ' the next load.
         My.Computer.FileSystem.DeleteDirectory(Path.GetTempPath() & "\ELROREX Drucker\tempent", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
         Return x
     End Function

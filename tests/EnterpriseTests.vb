@@ -67,6 +67,14 @@ Public Class EnterpriseTests
 
     <Fact>
     Public Sub OpensZippedArchive()
+        ' An archive that fails to load leaves nothing behind for the next one.
+        Dim broken As String = Path.Combine(Path.GetTempPath(), "broken-test.zip")
+        Using zip As New ZipFile()
+            zip.AddEntry("Alt.fphstat", File.ReadAllBytes(Path.Combine(Data("folder"), "Kirche.fphstat")))
+            zip.Save(broken)
+        End Using
+        Assert.Throws(Of FileNotFoundException)(Function() Enterprise.decrypt(broken))
+
         Dim archive As String = Path.Combine(Path.GetTempPath(), "company-test.zip")
         Using zip As New ZipFile()
             zip.AddDirectory(Data("folder"))
