@@ -95,7 +95,8 @@ Public Class Repository
         If My.Computer.FileSystem.FileExists(url) Then
             v_localpath = url
             ' Split with a string separator here uses only its first character, the carriage
-            ' return. Every later entry therefore starts with a line feed, which Trim removes.
+            ' return. Every later entry therefore starts with a line feed, which Trim removes. The
+            ' blank entry of a repository without companies is skipped.
             Dim atemp As String() = My.Computer.FileSystem.ReadAllText(v_localpath).Split(vbNewLine)
             name = atemp(0).Trim()
             comment = atemp(1).Trim.Replace(";;", vbNewLine)
@@ -103,7 +104,7 @@ Public Class Repository
             v_version = CInt(atemp(3).Trim)
             v_changetime = New DateTime(CLng(atemp(4).Trim()))
             For i As Integer = 5 To atemp.Length - 1
-                v_enterprises.Add(atemp(i))
+                If atemp(i).Trim <> "" Then v_enterprises.Add(atemp(i).Trim)
             Next
         Else
             Try
@@ -137,7 +138,7 @@ Public Class Repository
             End If
         Next
         v_name = repoName
-        v_comment = fc(1).Trim()
+        v_comment = fc(1).Trim().Replace(";;", vbNewLine)
         v_url = url
         v_version = CInt(fc(3).Trim)
         v_changetime = New DateTime(CLng(fc(4).Trim()))
@@ -148,10 +149,15 @@ Public Class Repository
         End If
         My.Computer.FileSystem.CreateDirectory(datapath + "\" + v_name)
         ' This loop ends only when fc(i) runs past the array. Any other download failure
-        ' propagates to the caller.
+        ' propagates to the caller. The downloaded companies are the repository's list, as the
+        ' info file is for a repository opened locally; a blank entry is skipped.
+        v_enterprises = New List(Of String)
         Do
             Try
-                My.Computer.Network.DownloadFile(url + "/" + fc(i).Trim() + ".ent", datapath + "\" + v_name + "\" + fc(i).Trim() + ".ent")
+                If fc(i).Trim() <> "" Then
+                    My.Computer.Network.DownloadFile(url + "/" + fc(i).Trim() + ".ent", datapath + "\" + v_name + "\" + fc(i).Trim() + ".ent")
+                    v_enterprises.Add(fc(i).Trim())
+                End If
                 i += 1
             Catch ex As IndexOutOfRangeException
                 Exit Do
@@ -201,6 +207,7 @@ Public Class Repository
 
     End Function
     Public Function newest() As Boolean
+        Dim refreshing As Boolean = False
         Try
             If My.Computer.FileSystem.DirectoryExists(IO.Path.GetTempPath + "\ELROREX Drucker") Then
                 My.Computer.FileSystem.DeleteDirectory(IO.Path.GetTempPath + "\ELROREX Drucker", FileIO.DeleteDirectoryOption.DeleteAllContents)
@@ -208,14 +215,16 @@ Public Class Repository
             My.Computer.FileSystem.CreateDirectory(IO.Path.GetTempPath + "\ELROREX Drucker")
             My.Computer.Network.DownloadFile(v_url + "/info.fphrepo", IO.Path.GetTempPath + "\ELROREX Drucker\info.fphrepo")
             Dim atemp As String() = My.Computer.FileSystem.ReadAllText(IO.Path.GetTempPath + "\ELROREX Drucker\info.fphrepo").Split(vbNewLine)
-            ' Equal change ticks mean the repository is up to date. Any error also returns True,
-            ' so False only means a newer version was just downloaded.
+            ' Equal change ticks mean the repository is up to date. Any error before the refresh also
+            ' returns True, so False only means a newer version was just downloaded. An error in
+            ' the refresh, which may already have removed the local copy, reaches the caller.
             If New DateTime(CLng(atemp(4).Trim())).Ticks = v_changetime.Ticks Then
                 Return True
             End If
+            refreshing = True
             refresh(atemp, v_url)
             Return False
-        Catch
+        Catch When Not refreshing
             Return True
         End Try
     End Function

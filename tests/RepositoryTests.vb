@@ -47,6 +47,11 @@ Public Class RepositoryTests
         moved.save(moved.localpath)
         Assert.Empty(New Repository(other).enterpriseShortNames)
         Assert.False(File.Exists(Path.Combine(other, "KVG.ent")))
+
+        ' A repository without companies opens and goes to another folder too.
+        Dim empty As New Repository(other)
+        empty.save(NewFolder() & "/info.fphrepo")
+        Assert.Empty(empty.enterpriseShortNames)
     End Sub
 
     <Fact>
@@ -58,6 +63,7 @@ Public Class RepositoryTests
         Using New WebServer(Path.GetDirectoryName(folder), "http://127.0.0.1:" & port & "/")
             Dim remote As New Repository(url)
             Assert.Equal(Path.GetFullPath(Funktionen.datapath & "\Testrepo\info.fphrepo"), Path.GetFullPath(remote.localpath))
+            Assert.Equal("Zeile 1" & vbNewLine & "Zeile 2", remote.comment)
             Assert.Equal({"KVG"}, remote.enterpriseShortNames)
             Assert.Contains("999", remote.load_enterprise("KVG").getLines())
             Assert.True(remote.newest())
@@ -68,7 +74,25 @@ Public Class RepositoryTests
             Assert.False(remote.newest())
             Assert.Equal({"KVG", "NEU"}, remote.enterpriseShortNames.OrderBy(Function(n) n))
             Assert.Equal("Neue Firma", remote.load_enterprise("NEU").longname)
+
+            ' Saved to another folder, the downloaded companies go along.
+            Dim other As String = NewFolder()
+            remote.save(other & "/info.fphrepo")
+            Assert.Equal({"KVG", "NEU"}, New Repository(other).enterpriseShortNames.OrderBy(Function(n) n))
+
+            ' A newer version whose company is missing on the server: the failed download is reported.
+            served.save(folder & "/info.fphrepo")
+            File.Delete(Path.Combine(folder, "NEU.ent"))
+            Assert.ThrowsAny(Of Net.WebException)(Function() remote.newest())
+
+            ' A repository without companies downloads too.
+            Dim empty As New Repository() With {.name = "Leer", .comment = "", .url = ""}
+            empty.save(Directory.CreateDirectory(Path.Combine(Path.GetDirectoryName(folder), "leer")).FullName & "/info.fphrepo")
+            Dim leer = Threading.Tasks.Task.Run(Function() New Repository("http://127.0.0.1:" & port & "/leer"))
+            Assert.True(leer.Wait(10000))
+            Assert.Empty(leer.Result.enterpriseShortNames)
         End Using
         Directory.Delete(Path.GetFullPath(Funktionen.datapath & "\Testrepo"), True)
+        Directory.Delete(Path.GetFullPath(Funktionen.datapath & "\Leer"), True)
     End Sub
 End Class
