@@ -14,13 +14,31 @@ Public Class OMSI_Client
     Dim t As New Threading.Thread(AddressOf Listen)
 
     Dim nick As String = "unknown"
-    Public Event activeChanged(ByVal newstate As Boolean)
+    ''' <summary>
+    ''' A failed connect in New comes before any handler can be added, so each handler added later
+    ''' is told activeChanged(False) at once.
+    ''' </summary>
+    Public Custom Event activeChanged As activeChangedEventHandler
+        AddHandler(value As activeChangedEventHandler)
+            activeChangedHandlers = CType([Delegate].Combine(activeChangedHandlers, value), activeChangedEventHandler)
+            If connectFailed Then value(False)
+        End AddHandler
+        RemoveHandler(value As activeChangedEventHandler)
+            activeChangedHandlers = CType([Delegate].Remove(activeChangedHandlers, value), activeChangedEventHandler)
+        End RemoveHandler
+        RaiseEvent(ByVal newstate As Boolean)
+            If activeChangedHandlers IsNot Nothing Then activeChangedHandlers(newstate)
+        End RaiseEvent
+    End Event
+    Public Delegate Sub activeChangedEventHandler(ByVal newstate As Boolean)
+    Private activeChangedHandlers As activeChangedEventHandler, connectFailed As Boolean
     Public Event pauseChanged(ByVal newstate As Boolean)
 
     Public Event timeChanged(ByVal newoffset As Date)
     Public Event scheduleChanged(ByVal newstate As Boolean)
     ''' <summary>
-    ''' A failed connect never throws out of New; it raises activeChanged(False) instead.
+    ''' A failed connect never throws out of New; it raises activeChanged(False) instead, also for
+    ''' the handlers added once New has returned.
     ''' </summary>
     Public Sub New(ip As String, Optional port As Integer = 10351)
         Try
@@ -36,9 +54,11 @@ Public Class OMSI_Client
                 streamw.Flush()
                 t.Start()
             Else
+                connectFailed = True
                 RaiseEvent activeChanged(False)
             End If
         Catch ex As Exception
+            connectFailed = True
             RaiseEvent activeChanged(False)
         End Try
     End Sub

@@ -24,13 +24,17 @@ Public Class Server
     End Structure
 
     Private sub sendToAllClients(ByVal s as string)
-        For Each x As Connection In list
-            Try
-                x.streamw.writeline(s)
-                x.streamw.Flush()
-            Catch
-            End Try
-        Next
+        ' The list is shared with the accept thread and every client's thread, so each use of it
+        ' holds its lock.
+        SyncLock list
+            For Each x As Connection In list
+                Try
+                    x.streamw.writeline(s)
+                    x.streamw.Flush()
+                Catch
+                End Try
+            Next
+        End SyncLock
     End sub
 
 
@@ -62,7 +66,10 @@ Public Class Server
                     con.streamw.Flush()
                 End If
             Catch
-                list.Remove(con)
+                SyncLock list
+                    list.Remove(con)
+                End SyncLock
+                con.stream.Close()
                 Exit While
             End Try
         End while
@@ -121,6 +128,9 @@ Public Class Server
             Return True
 
         Else
+            con.streamw.WriteLine("/error Versionmismatch. Terminating Connection")
+            con.streamw.Flush()
+            con.stream.Close()
             Return False
         End If
 
@@ -136,11 +146,19 @@ Public Class Server
             con.streamw = New System.IO.StreamWriter(con.stream)
 
 
-            If initClient(con) Then
-                list.Add(con)
-                Dim t As New Thread(AddressOf Me.listentoconnection)
-                t.start(con)
-            End If
+            ' A client that leaves during the handshake or sends a version that is no number is
+            ' dropped, and the server goes on accepting.
+            Try
+                If initClient(con) Then
+                    SyncLock list
+                        list.Add(con)
+                    End SyncLock
+                    Dim t As New Thread(AddressOf Me.listentoconnection)
+                    t.start(con)
+                End If
+            Catch
+                con.stream.Close()
+            End Try
 
         Loop
     End Sub

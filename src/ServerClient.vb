@@ -28,7 +28,22 @@ Public Class ServerClient
     ''' <summary>
     ''' Dieses Event wird geworfen, sobald bei der Verbindung ein Fehler auftritt
     ''' </summary>
-    Event Failure(message As String)
+    ''' <remarks>A failure while New connects comes before any handler can be added, so each handler
+    ''' added later is told of it at once.</remarks>
+    Custom Event Failure As FailureEventHandler
+        AddHandler(value As FailureEventHandler)
+            failureHandlers = CType([Delegate].Combine(failureHandlers, value), FailureEventHandler)
+            If initFailure IsNot Nothing Then value(initFailure)
+        End AddHandler
+        RemoveHandler(value As FailureEventHandler)
+            failureHandlers = CType([Delegate].Remove(failureHandlers, value), FailureEventHandler)
+        End RemoveHandler
+        RaiseEvent(message As String)
+            If failureHandlers IsNot Nothing Then failureHandlers(message)
+        End RaiseEvent
+    End Event
+    Delegate Sub FailureEventHandler(message As String)
+    Private failureHandlers As FailureEventHandler, initFailure As String
 
     ''' <summary>
     ''' Dieses Event wird geworfen, sobald eine neue Liste an Stationen übermittelt wurde
@@ -123,7 +138,9 @@ Public Class ServerClient
                 stream = client.GetStream
                 streamw = New StreamWriter(stream)
                 streamr = New StreamReader(stream)
-                While Not (streamr.ReadLine = "/version") : End While
+                ' Once the server has closed, ReadLine gives Nothing and Equals throws, so the loop
+                ' ends in Failure like the other reads below.
+                While Not (streamr.ReadLine.Equals("/version")) : End While
                 streamw.WriteLine("/version " & getInternalVersion())
                 streamw.Flush()
                 ' Any reply not starting with "/ok" is treated as a version mismatch.
@@ -160,8 +177,11 @@ Public Class ServerClient
                     t.Start()
                     Exit Sub
                 Else
-                    ' Returns without raising ConnectionLost or Failure.
+                    ' The connection is closed and Failure raised after the message.
                     MsgBox("Client kann nicht initialisiert werden - Versionmismatch")
+                    client.Close()
+                    initFailure = "Versionmismatch"
+                    RaiseEvent Failure(initFailure)
                     Exit Sub
                 End If
             End If
@@ -169,7 +189,9 @@ Public Class ServerClient
             RaiseEvent ConnectionLost()
         Catch ex As Exception
             ' Parse errors from CInt or CLng also end up here, as Failure with the exception
-            ' message.
+            ' message, and the connection is closed.
+            client.Close()
+            initFailure = ex.Message
             RaiseEvent Failure(ex.Message)
         End Try
     End Sub
@@ -205,9 +227,9 @@ Public Class ServerClient
         Dim s As New Station(items(0).Trim, items(1).Trim, int2Bool(CInt(items(3))), CInt(items(4)), ent)
         s.omsiinternal = internal
         ' A failure here is swallowed. Ids parsed before the failure are kept, and ibis stays
-        ' empty.
+        ' empty. An empty id field gives no ids.
         Try
-            For Each i As String In items(5).Split(";"c)
+            For Each i As String In items(5).Trim.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 s.omsiid.Add(CInt(i))
             Next
             s.ibis = items(6).Trim

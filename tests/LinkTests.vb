@@ -27,6 +27,12 @@ Public Class LinkTests
         Helpers.WaitFor(Function() Not Helpers.ThreadOf(omsi, "t").IsAlive)
         Assert.Equal(9, events.Count)
         Assert.Equal("active False", events.Last())
+
+        ' Nothing listens any more: a handler added once New has returned hears activeChanged(False).
+        plugin.Stop()
+        Dim failed As New List(Of Boolean), unreached As New OMSI_Client("127.0.0.1", CType(plugin.LocalEndpoint, IPEndPoint).Port)
+        AddHandler unreached.activeChanged, Sub(s) failed.Add(s)
+        Assert.Equal({False}, failed)
     End Sub
 
     Private Shared Function UpdateHost() As String
