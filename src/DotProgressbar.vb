@@ -20,12 +20,12 @@ Public Class DotProgressbar
     Dim dx1 As Integer
     Dim dx2 As Decimal
     ' shortcuts
-    Private v_surrounding As Pen = Pens.Cyan
-    Private v_fill As Brush = Brushes.Cyan
+    Private v_surrounding As Pen = New Pen(Color.Cyan)
+    Private v_fill As Brush = New SolidBrush(Color.Cyan)
 
     ''' <summary>
     ''' Runs on load and on every resize, rebuilding the bitmap at the new size. Bitmap errors, such
-    ''' as a zero size, are ignored.
+    ''' as a zero size, are ignored and keep the old bitmap; otherwise the old one is released.
     ''' </summary>
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.SizeChanged
         '
@@ -45,9 +45,12 @@ Public Class DotProgressbar
         InitializePositions()
         '
         Try
+            Dim OldBmp As Bitmap = Bmp
             Bmp = New Bitmap(AreaWidth, AreaHeight)
+            If G1 IsNot Nothing Then G1.Dispose()
             G1 = Graphics.FromImage(Bmp)
             PictureBox1.Image = Bmp
+            If OldBmp IsNot Nothing Then OldBmp.Dispose()
         Catch Ex As Exception
         End Try
         '
@@ -113,9 +116,11 @@ Public Class DotProgressbar
     End Sub
 
     ''' <summary>
-    ''' Replaces the default cyan with the fore colour.
+    ''' Replaces the default cyan with the fore colour, releasing the pen and brush it replaces.
     ''' </summary>
     Private Sub DotProgressbar_ForeColorChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ForeColorChanged
+        v_surrounding.Dispose()
+        v_fill.Dispose()
         v_surrounding = New Pen(Me.ForeColor)
         v_fill = New SolidBrush(Me.ForeColor)
     End Sub
