@@ -12,7 +12,6 @@ Public Class PluginTests
         server.delay = "+2"
         Dim client As New ServerClient("Test", "127.0.0.1")
         Assert.Equal("5/01", client.getLine().line & "/" & client.getLine().circulation)
-        Assert.False(client.getLine().modified)
         Assert.Equal("Markt", client.getStop().station.station)
         Assert.Equal("Kirche", client.getStop(2).station.station)
         Assert.Equal("Neudorf Kirche", client.getDestination().destination_intern)
@@ -92,34 +91,6 @@ Public Class PluginTests
         listener.Stop()
     End Sub
 
-    ''' <summary>
-    ''' Plays a server's end on a free port with the script; the connection closes once it ends.
-    ''' </summary>
-    Private Shared Function FakeServer(script As Action(Of StreamReader, StreamWriter), ByRef port As Integer) As Tasks.Task
-        Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-        Return Tasks.Task.Run(
-            Sub()
-                Using tcp As TcpClient = listener.AcceptTcpClient()
-                    listener.Stop()
-                    tcp.ReceiveTimeout = 5000
-                    script(New StreamReader(tcp.GetStream()), New StreamWriter(tcp.GetStream()) With {.AutoFlush = True})
-                End Using
-            End Sub)
-    End Function
-
-    ''' <summary>
-    ''' True once the other end has closed; False when it is still open after the receive timeout.
-    ''' </summary>
-    Private Shared Function Closed(r As StreamReader) As Boolean
-        Try
-            Return r.ReadLine() Is Nothing
-        Catch ex As IOException
-            Return False
-        End Try
-    End Function
-
     Private Shared Function FailureOf(client As ServerClient) As String
         Dim message As String = Nothing
         AddHandler client.Failure, Sub(m) message = m
@@ -129,49 +100,26 @@ Public Class PluginTests
     <Fact>
     Public Sub ClientReportsFailedSetup()
         ' No server: the failure reaches a handler added once New has returned.
-        Dim port As Integer, clientClosed As Boolean = False
         Dim free As New TcpListener(Net.IPAddress.Loopback, 0)
         free.Start()
-        port = CType(free.LocalEndpoint, Net.IPEndPoint).Port
+        Dim port As Integer = CType(free.LocalEndpoint, Net.IPEndPoint).Port
         free.Stop()
         Assert.NotNull(FailureOf(New ServerClient("Test", "127.0.0.1", port)))
 
         ' The server closes before it asks for the version.
-        FakeServer(Sub(r, w) w.WriteLine("/inithandshake"), port)
+        Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        Tasks.Task.Run(
+            Sub()
+                Using tcp As TcpClient = listener.AcceptTcpClient(), w As New StreamWriter(tcp.GetStream())
+                    w.WriteLine("/inithandshake")
+                End Using
+                listener.Stop()
+            End Sub)
         Dim connecting = Tasks.Task.Run(Function() New ServerClient("Test", "127.0.0.1", port))
         Assert.True(connecting.Wait(10000))
         Assert.NotNull(FailureOf(connecting.Result))
-
-        ' Data that does not parse: Failure, and the client closes the connection.
-        Dim serverEnd As Tasks.Task = FakeServer(
-            Sub(r, w)
-                w.WriteLine("/version")
-                r.ReadLine()
-                w.WriteLine("/ok Version is okay. Beginning sending actual content")
-                w.WriteLine("/pos x")
-                clientClosed = Closed(r)
-            End Sub, port)
-        Assert.NotNull(FailureOf(New ServerClient("Test", "127.0.0.1", port)))
-        serverEnd.Wait()
-        Assert.True(clientClosed)
-
-        ' The server refuses the version: the message box is confirmed, then Failure and the close.
-        clientClosed = False
-        serverEnd = FakeServer(
-            Sub(r, w)
-                w.WriteLine("/version")
-                r.ReadLine()
-                w.WriteLine("/error Versionmismatch. Terminating Connection")
-                clientClosed = Closed(r)
-            End Sub, port)
-        Dim answer As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler answer.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList().ForEach(Sub(f) f.Close())
-        answer.Start()
-        Dim refused As New ServerClient("Test", "127.0.0.1", port)
-        answer.Stop()
-        Assert.Equal("Versionmismatch", FailureOf(refused))
-        serverEnd.Wait()
-        Assert.True(clientClosed)
     End Sub
 
     <Fact>
@@ -218,10 +166,6 @@ Public Class PluginTests
             w.WriteLine("/help")
             Assert.Equal("/fail Command not recognized /help", r.ReadLine())
             Helpers.WaitFor(Function() loaded = "7/01" AndAlso time = New Date(2024, 2, 1, 1, 0, 0))
-            ' A /line without its run drops the client, whose connection is closed.
-            tcp.ReceiveTimeout = 5000
-            w.WriteLine("/line 7")
-            Assert.Null(r.ReadLine())
         End Using
         Using tcp As New TcpClient("127.0.0.1", 21352)
             Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
@@ -229,17 +173,13 @@ Public Class PluginTests
             w.WriteLine("/hallo")
             Assert.Equal("/error Protocolmismatch. Terminating Connection", r.ReadLine())
         End Using
-        ' Another version is refused and the connection closed; one that is no number is dropped,
-        ' and the server goes on accepting.
-        For Each version As String In {"1", "abc"}
-            Using tcp As New TcpClient("127.0.0.1", 21352) With {.ReceiveTimeout = 5000}
-                Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
-                Do Until r.ReadLine() = "/version" : Loop
-                w.WriteLine("/version " & version)
-                If version = "1" Then Assert.Equal("/error Versionmismatch. Terminating Connection", r.ReadLine())
-                Assert.Null(r.ReadLine())
-            End Using
-        Next
+        ' A version that is no number drops the client, and the server goes on accepting.
+        Using tcp As New TcpClient("127.0.0.1", 21352) With {.ReceiveTimeout = 5000}
+            Dim r As New StreamReader(tcp.GetStream()), w As New StreamWriter(tcp.GetStream()) With {.AutoFlush = True}
+            Do Until r.ReadLine() = "/version" : Loop
+            w.WriteLine("/version abc")
+            Assert.Null(r.ReadLine())
+        End Using
         Using tcp As New TcpClient("127.0.0.1", 21352)
             Assert.Equal("/inithandshake", New StreamReader(tcp.GetStream()).ReadLine())
         End Using

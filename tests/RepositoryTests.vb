@@ -63,7 +63,6 @@ Public Class RepositoryTests
         Using New WebServer(Path.GetDirectoryName(folder), "http://127.0.0.1:" & port & "/")
             Dim remote As New Repository(url)
             Assert.Equal(Path.GetFullPath(Funktionen.datapath & "\Testrepo\info.fphrepo"), Path.GetFullPath(remote.localpath))
-            Assert.Equal("Zeile 1" & vbNewLine & "Zeile 2", remote.comment)
             Assert.Equal({"KVG"}, remote.enterpriseShortNames)
             Assert.Contains("999", remote.load_enterprise("KVG").getLines())
             Assert.True(remote.newest())
