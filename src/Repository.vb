@@ -189,7 +189,7 @@ Public Class Repository
     End Sub
     Public Sub rem_enterprise(shortname As String)
         For Each i As String In Me.v_enterprises
-            If i.Trim = shortname.Trim Then
+            If i = shortname.Trim Then
                 v_enterprises.Remove(i)
                 ' Exit For is required because removing during For Each would throw on the next
                 ' iteration. Only the first match is removed.
@@ -238,7 +238,7 @@ Public Class Repository
             'nothing
         Else
             For Each i In v_enterprises
-                My.Computer.FileSystem.CopyFile(v_localpath.Replace(IO.Path.GetFileName(v_localpath), "") + "\" + i.Trim + ".ent", path.Replace(IO.Path.GetFileName(path), "") + "\" + i.Trim + ".ent")
+                My.Computer.FileSystem.CopyFile(v_localpath.Replace(IO.Path.GetFileName(v_localpath), "") + "\" + i + ".ent", path.Replace(IO.Path.GetFileName(path), "") + "\" + i + ".ent")
             Next
         End If
         v_localpath = path
