@@ -99,9 +99,7 @@ Public Class Circulation
 
             ' Blank ttp names are skipped. If field 9 is missing, the list ends up empty.
             Try
-                Dim ttpNameS As String = temp(9)
-                Dim ttpNamesArr() As String = ttpNameS.Split(New Char() {";"c})
-                For Each ttpn As String In ttpNamesArr
+                For Each ttpn As String In temp(9).Split(New Char() {";"c})
                     If ttpn.Trim = "" Then
                     Else
                         ttpName.Add(ttpn.Trim)
@@ -256,7 +254,7 @@ Public Class Circulation
     Public Sub save(ByVal file As String)
 
         ' Four-character lines starting with "999" are never written.
-        If line.Length = 4 And line.ToString.StartsWith("999") Then
+        If line.Length = 4 And line.StartsWith("999") Then
             Exit Sub
         End If
         My.Computer.FileSystem.WriteAllText(file, Me.ToString, False)

@@ -25,7 +25,7 @@ Public Class Connection
         If Not (TypeOf o Is Connection) Then
             Throw New System.ArgumentException("o muss vom Typ 'MeinTyp'" & _
             "sein, ist aber vom Typ '" & _
-            TypeName(o).ToString() + "'.")
+            TypeName(o) + "'.")
         End If
 
         Dim compObij As Connection = CType(o, Connection)

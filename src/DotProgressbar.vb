@@ -37,7 +37,7 @@ Public Class DotProgressbar
         ItemLength = 6 ' item lenght default value
         ItemIndex = 0
         Stage = 1
-        dx1 = CInt(20.0)
+        dx1 = 20
         dx2 = 0.3D
         '
         ReDim ItemX(NumberOfItems - 1)

@@ -634,7 +634,6 @@ Public Class Enterprise
     ''' without built-ins, then deletes the folder.
     ''' </summary>
     Public Shared Function decrypt(ByVal entfile As String) As Enterprise
-        Dim ent As String = entfile
         Dim temp As String = Path.GetTempPath() & "\ELROREX Drucker\tempent"
         Dim x As Enterprise
         Dim baseFull As String = Path.GetFullPath(temp)
@@ -645,7 +644,7 @@ Public Class Enterprise
         If My.Computer.FileSystem.DirectoryExists(temp) Then
             My.Computer.FileSystem.DeleteDirectory(temp, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
         End If
-        Using zip As ZipFile = ZipFile.Read(ent)
+        Using zip As ZipFile = ZipFile.Read(entfile)
             Dim e As ZipEntry
             For Each e In zip
                 Dim target As String = Path.GetFullPath(Path.Combine(temp, e.FileName))
@@ -657,10 +656,10 @@ Public Class Enterprise
                 e.Extract(temp, ExtractExistingFileAction.OverwriteSilently)
             Next e
         End Using
-        x = New Enterprise(Path.GetTempPath() & "\ELROREX Drucker\tempent", False)
+        x = New Enterprise(temp, False)
         ' If the constructor throws, this line is not reached and the extracted files remain until
         ' the next load.
-        My.Computer.FileSystem.DeleteDirectory(Path.GetTempPath() & "\ELROREX Drucker\tempent", Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
+        My.Computer.FileSystem.DeleteDirectory(temp, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents)
         Return x
     End Function
 
@@ -758,8 +757,7 @@ Public Class Enterprise
             Dim a As Boolean
             a = False
             For Each rt As Integer In oldcodes
-                Dim x1 As Integer = CInt(rt)
-                If x1 = CInt(x.paymentarea) Then
+                If rt = x.paymentarea Then
                     a = True
                     Exit For
                 End If
@@ -803,8 +801,7 @@ Public Class Enterprise
                 Dim a As Boolean
                 a = False
                 For Each rt As Integer In oldcodes
-                    Dim x1 As Integer = CInt(rt)
-                    If x.paymentstep = x1 Then
+                    If x.paymentstep = rt Then
                         a = True
                         Exit For
                     End If

@@ -119,7 +119,7 @@ Public Class Server
             con.streamw.flush()
             con.streamw.WriteLine("/circ " & me.actLineCirc.ToString.Replace(vbcrlf, "$"))
             con.streamw.Flush()
-            con.streamw.WriteLine("/time " & (CDate(Now)+timediff).Ticks)
+            con.streamw.WriteLine("/time " & (Now+timediff).Ticks)
             con.streamw.flush()
             con.streamw.WriteLine("/pos " & me.actPosition)
             con.streamw.flush()
@@ -172,7 +172,7 @@ Public Class Server
         End Get
         Set(ByVal value As TimeSpan)
             v_timedif = value
-            sendToAllClients("/time " & (cdate(Now)+value).Ticks)
+            sendToAllClients("/time " & (Now+value).Ticks)
         End Set
     End Property
 
