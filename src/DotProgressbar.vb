@@ -27,7 +27,7 @@ Public Class DotProgressbar
     ''' Runs on load and on every resize, rebuilding the bitmap at the new size. Bitmap errors, such
     ''' as a zero size, are ignored and keep the old bitmap; otherwise the old one is released.
     ''' </summary>
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.SizeChanged
+    Private Sub DotProgressbar_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.SizeChanged
         '
         Timer1.Stop()
         AreaHeight = PictureBox1.Height

@@ -300,7 +300,7 @@ Public Class Enterprise
 
 #End Region
 
-#Region "Decrypt"
+#Region "Import"
 
     ''' <summary>
     ''' Copies the IBIS field onto stops already in the company: field 5 after an [addbusstop] tag,
@@ -581,17 +581,17 @@ Public Class Enterprise
                     d += 1
                     Do
                         If ttlsplit(d).Trim = "[addtrip]" Then
-                            Dim linieee As Circulation = getCircByTTPName(ttlsplit(d + 1).Trim)
+                            Dim linie As Circulation = getCircByTTPName(ttlsplit(d + 1).Trim)
                             ' The start time is today's midnight plus the minutes from the file
                             ' plus the circulation's start offset. For example, 390.5 with offset
                             ' 2 gives 06:32:30. An unknown trip keeps a Nothing circulation and
                             ' gets no offset.
                             Dim s As Date = New Date(Now.Year, Now.Month, Now.Day, 0, 0, 0)
                             s = s.AddMinutes(CDbl(ttlsplit(d + 3).Trim.Replace(".", ",")))
-                            If linieee IsNot Nothing Then
-                                s = s.AddMinutes(linieee.starttimeoffset)
+                            If linie IsNot Nothing Then
+                                s = s.AddMinutes(linie.starttimeoffset)
                             End If
-                            pieces.Add(New Duty(linieee, s, Nothing))
+                            pieces.Add(New Duty(linie, s, Nothing))
                         ElseIf ttlsplit(d).Trim = "[newtour]" Then
                             ' Steps back so the outer increment doesn't skip this [newtour]. The
                             ' outer loop meets it again and starts the next tour there.

@@ -35,7 +35,7 @@ Public Class Haltestellenauswahl
         End If
     End Sub
 
-    Private Sub Haltestllenauswahl_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Haltestellenauswahl_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
     End Sub
 
